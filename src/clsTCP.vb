@@ -265,6 +265,7 @@ Public Class clsTCP
         Select Case ActionID
             Case EnumAction.StartListening
                 'Start listening
+                If Listener IsNot Nothing Then Listener.Stop()
                 Listener = New TcpListener(Dns.GetHostEntry("Localhost").AddressList(0), CInt(AdditionalInformation))
                 Listener.Start()
                 ' The Try also covers Connection being Nothing when no earlier connection exists.
@@ -276,6 +277,7 @@ Public Class clsTCP
 
             Case EnumAction.ConnectToServer
                 'Stop listening
+                If Listener IsNot Nothing Then Listener.Stop()
                 Listener = Nothing
                 'Zu Server verbinden
                 Try : Connection.Close() : Catch ex As Exception : End Try
@@ -297,6 +299,7 @@ Public Class clsTCP
                     If EventIsNeeded(EnumEvent.ConnectionEstablished) Then InputHost.EventRaised(New StrucEvent(MyPluginID, EnumEvent.ConnectionEstablished, "", "", True))
                     Call modInfo.Info.Show(EnumInfowichtigkeit.LowImportance, "Verbindung erfolgreich hergestellt")
                 Catch ex As Exception
+                    ChangeState(EnumConnectionState.Disconnected)
                     Connection = Nothing
                     TheStream = Nothing
                     If EventIsNeeded(EnumEvent.ConnectionNotEstablished) Then InputHost.EventRaised(New StrucEvent(MyPluginID, EnumEvent.ConnectionNotEstablished, "", "", True))
@@ -306,7 +309,9 @@ Public Class clsTCP
             Case EnumAction.SendMessage
                 'Message senden
                 'connected?
-                If Not Connection.Connected Then
+                If Connection Is Nothing Then
+                    Call modInfo.Info.Show(EnumInfowichtigkeit.HighImportance, "Keine Verbindung, die Nachricht wurde nicht gesendet")
+                ElseIf Not Connection.Connected Then
                     'Nein
                     ChangeState(EnumConnectionState.Disconnected)
                     If EventIsNeeded(EnumEvent.ConnectionClosed) Then InputHost.EventRaised(New StrucEvent(MyPluginID, EnumEvent.ConnectionClosed, "", "", True))
@@ -328,7 +333,9 @@ Public Class clsTCP
             Case EnumAction.CloseConnection
                 'Verbindung trennen
                 ChangeState(EnumConnectionState.Disconnected)
-                Connection.Close()
+                If Listener IsNot Nothing Then Listener.Stop()
+                Listener = Nothing
+                If Connection IsNot Nothing Then Connection.Close()
                 Connection = Nothing
                 TheStream = Nothing
                 If EventIsNeeded(EnumEvent.ConnectionClosed) Then InputHost.EventRaised(New StrucEvent(MyPluginID, EnumEvent.ConnectionClosed, "", "", True))

@@ -93,6 +93,7 @@ Public Class TcpTests
     <Fact>
     Public Sub ListenAcceptsTheFirstClientAndReceivesItsText()
         Execute(EnumAction.StartListening, "5101")
+        Execute(EnumAction.StartListening, "5101")
         Using Client As New TcpClient("localhost", 5101)
             Assert.Equal(EnumEvent.ClientAccepted, CType(NextEvent.EventID, EnumEvent))
             Client.GetStream.Write(Encoding.ASCII.GetBytes("hello"), 0, 5)
@@ -136,18 +137,25 @@ Public Class TcpTests
         Finally
             Server.Stop()
         End Try
+        Execute(EnumAction.SendMessage, "nobody to send to")
+        Execute(EnumAction.CloseConnection, "")
+        Execute(EnumAction.StartListening, "5108")
+        Execute(EnumAction.CloseConnection, "")
+        Assert.Throws(Of SocketException)(Function() New TcpClient("localhost", 5108))
     End Sub
 
     <Fact>
     Public Sub ConnectWhereNobodyListensIsReportedToHostAndInfoDisplay()
         Dim Display As New StringWriter
         Dim Before As TextWriter = Console.Out
+        Execute(EnumAction.StartListening, "5107")
         Console.SetOut(Display)
         Try
             Execute(EnumAction.ConnectToServer, "05104localhost")
         Finally
             Console.SetOut(Before)
         End Try
+        Assert.Throws(Of SocketException)(Function() New TcpClient("localhost", 5107))
         Assert.Equal(EnumEvent.ConnectionNotEstablished, CType(NextEvent.EventID, EnumEvent))
         Assert.Contains("MostImportance: Die Verbindung konnte nicht hergestellt werden", Display.ToString)
     End Sub
