@@ -83,7 +83,7 @@ Public Class clsTCP
                 ElseIf TheStream.DataAvailable Then
                     'Datenemfangservice
                     Dim ByteString() As Byte
-                    Dim StringString As String
+                    Dim Message As String
                     Dim Count As Integer
                     Try
                         Count = Connection.Available
@@ -95,9 +95,9 @@ Public Class clsTCP
                             ReDim Preserve ByteString(ByteString.GetUpperBound(0) - 1)
                         End If
                         ' ASCII decoding turns bytes above 127 into "?".
-                        StringString = Encoding.ASCII.GetString(ByteString)
-                        If EventIsNeeded(EnumEvent.MessageReceived) Then InputHost.EventRaised(New StrucEvent(MyPluginID, EnumEvent.MessageReceived, StringString, "", False))
-                        Call modInfo.Info.Show(EnumInfowichtigkeit.LowImportance, "Tcp empfangen: " & StringString)
+                        Message = Encoding.ASCII.GetString(ByteString)
+                        If EventIsNeeded(EnumEvent.MessageReceived) Then InputHost.EventRaised(New StrucEvent(MyPluginID, EnumEvent.MessageReceived, Message, "", False))
+                        Call modInfo.Info.Show(EnumInfowichtigkeit.LowImportance, "Tcp empfangen: " & Message)
                     Catch ex As Exception
                         Call modInfo.Info.Show(EnumInfowichtigkeit.HighImportance, "Tcp Lesefehler: " & ex.Message)
                     End Try
