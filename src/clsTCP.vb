@@ -171,12 +171,11 @@ Public Class clsTCP
                 Return True
 
             Case Else
-                Dim Help As String() = GetEventList()
                 TheEvent.AdditionalInformation = ""
                 TheEvent.DontCompareAddInfo = True
-                ' Help is indexed by EventID, so the ID must lie within the bounds of the list
-                ' from GetEventList.
-                TheEvent.Description = "Tcp: " & Help(TheEvent.EventID)
+                ' The list from GetEventList is indexed by EventID, so the ID must lie within its
+                ' bounds.
+                TheEvent.Description = "Tcp: " & GetEventList()(TheEvent.EventID)
                 Return True
         End Select
     End Function
@@ -254,9 +253,8 @@ Public Class clsTCP
                 Return True
 
             Case Else
-                Dim Help As String() = GetActionList()
                 TheAction.AdditionalInformation = ""
-                TheAction.Description = Help(TheAction.ActionID)
+                TheAction.Description = GetActionList()(TheAction.ActionID)
                 Return True
         End Select
     End Function
