@@ -11,7 +11,7 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' The jobs of the plugin through clsTCP as the host joins it. clsTCP keeps shared state, so the
+''' What the plugin does, through clsTCP as the host joins it. clsTCP keeps shared state, so the
 ''' tests run one at a time, each on its own port. The dialog tests need a display (Xvfb).
 ''' </summary>
 Public Class TcpTests
@@ -39,7 +39,7 @@ Public Class TcpTests
     End Function
 
     Private Sub Execute(ByVal ActionID As EnumAction, ByVal AdditionalInformation As String)
-        CType(Plugin, IOutput).ExecuteAction(ActionID, AdditionalInformation)
+        Plugin.ExecuteAction(ActionID, AdditionalInformation)
     End Sub
 
     ''' <summary>
